@@ -72,6 +72,7 @@ Public Class Form1
                 ' The account is looked up on the UI thread. The export itself runs on the thread
                 ' pool, so the form stays responsive. This connection is closed before the worker
                 ' starts, and the worker opens its own.
+                userCancel = False
                 ThreadPool.QueueUserWorkItem(New WaitCallback(AddressOf BatchGenerate), userInfo)
             End Using
         Catch ex As Exception
@@ -84,6 +85,7 @@ Public Class Form1
 
         Try
             WriteProcess("开始生成，调用地址库")
+            addrManager.LoadAddrHash(addrDatabaseConnectionString)
 
             Dim startDate As Date = UserControlDateTimePicker1.StartTime
             Dim endDate As Date = UserControlDateTimePicker1.EndTime
