@@ -87,8 +87,8 @@ Public Class Form1
             WriteProcess("开始生成，调用地址库")
             addrManager.LoadAddrHash(addrDatabaseConnectionString)
 
-            Dim startDate As Date = UserControlDateTimePicker1.StartTime
-            Dim endDate As Date = UserControlDateTimePicker1.EndTime
+            Dim startDate As Date = Me.Invoke(New Func(Of Date)(Function() UserControlDateTimePicker1.StartTime))
+            Dim endDate As Date = Me.Invoke(New Func(Of Date)(Function() UserControlDateTimePicker1.EndTime))
 
             WriteProcess("调用地址库结束，开始初始化")
 
@@ -126,8 +126,10 @@ Public Class Form1
                     Next
                     WriteProcess("初始化完成，开始生成数据....")
 
-                    ProgressBar1.Maximum = 100
-                    ProgressBar1.Minimum = 0
+                    Me.Invoke(New MethodInvoker(Sub()
+                                                    ProgressBar1.Maximum = 100
+                                                    ProgressBar1.Minimum = 0
+                                                End Sub))
 
                     totalCount = generateVsnList.Count
 
@@ -339,13 +341,15 @@ Public Class Form1
 
 
             Dim generatePair As New KeyValuePair(Of Integer, Date)(vi.Vsn, startTime)
-            If generateVsnList.Contains(generatePair) Then generateVsnList.Remove(generatePair)
-            ' Guards against dividing by zero when there were no vehicles or no months.
-            If Not totalCount = 0 Then
-                ' Shows the share of vehicle-months still pending. For example, with 40 pairs and
-                ' 10 finished, this gives 30 / 40 * 100 = 75.
-                SetProcess(generateVsnList.Count / totalCount * 100)
-            End If
+            SyncLock generateVsnList
+                If generateVsnList.Contains(generatePair) Then generateVsnList.Remove(generatePair)
+                ' Guards against dividing by zero when there were no vehicles or no months.
+                If Not totalCount = 0 Then
+                    ' Shows the share of vehicle-months still pending. For example, with 40 pairs and
+                    ' 10 finished, this gives 30 / 40 * 100 = 75.
+                    SetProcess(generateVsnList.Count / totalCount * 100)
+                End If
+            End SyncLock
 
             ' Forces a collection so the finished month's record list can be reclaimed before the
             ' next task runs.
@@ -361,7 +365,7 @@ Public Class Form1
                 myConn.Open()
                 Dim myList As New List(Of ClassSendMsg)
                 For Each sendMsg In sendMsglist
-                    sendMsg.Vno = sendMsg.MySendInfoSeq
+                    If String.IsNullOrEmpty(sendMsg.Vno) Then sendMsg.Vno = sendMsg.MySendInfoSeq
                     Dim addr As String = GetAddrByDistance(addrManager, sendMsg.MyRecLongtitude, sendMsg.MyRecLatitude, myConn, 10)
                     sendMsg.Tag = addr
                     myList.Add(sendMsg)

@@ -80,6 +80,7 @@ Public Class ExportTests
         form.UserControlDateTimePicker1.StartTime = New Date(2017, 4, 1)
         form.UserControlDateTimePicker1.EndTime = New Date(2017, 5, 31, 23, 59, 59)
         form.ProgressBar1.Value = 100
+        Control.CheckForIllegalCrossThreadCalls = True ' as under a debugger: the export must touch the window from its thread only
         form.YnButtonOK.PerformClick()
         Assert.True(WaitFor(Function() ZipLine(form) IsNot Nothing), form.RichTextBox1.Text)
 
@@ -96,13 +97,13 @@ Public Class ExportTests
         Assert.Equal({"时间", "车牌号", "分组", "经度", "纬度", "油量", "里程", "地址"}, rows(1))
         Assert.Equal(5, rows.Count)
         ' Oil is scaled by fullCostOil 0.5; the distance runs on from the first point (1.0228 km, then 1.1119 km more).
-        Assert.Equal({"2017-04-10 08:00:00", "一队", "5", "0", "广州市越秀区解放中路"}, {rows(2)(0), rows(2)(2), rows(2)(5), rows(2)(6), rows(2)(7)}.Select(AddressOf Convert.ToString))
+        Assert.Equal({"2017-04-10 08:00:00", "粤A10001", "一队", "5", "0", "广州市越秀区解放中路"}, {rows(2)(0), rows(2)(1), rows(2)(2), rows(2)(5), rows(2)(6), rows(2)(7)}.Select(AddressOf Convert.ToString))
         Assert.Equal({"1.02", "2.13"}, {rows(3)(6), rows(4)(6)}.Select(Function(v) CDec(v).ToString("0.00")))
         Assert.Equal("广州市越秀区东风中路", rows(4)(7))
         ' A month without records gets one placeholder row.
         Dim placeholder = ReadRows(Path.Combine(folder, files(3)))
         Assert.Equal(3, placeholder.Count)
-        Assert.Equal({"", "二队", "0"}, {placeholder(2)(0), placeholder(2)(2), placeholder(2)(6)}.Select(AddressOf Convert.ToString))
+        Assert.Equal({"", "粤A10002", "二队", "0"}, {placeholder(2)(0), placeholder(2)(1), placeholder(2)(2), placeholder(2)(6)}.Select(AddressOf Convert.ToString))
 
         Dim steps = {"开始生成，调用地址库", "调用地址库结束，开始初始化", "初始化完成，开始生成数据....", "全部生成完成，正在生成压缩文件", "压缩文件生成完成，文件为："}
         Assert.All(steps, Sub(s) Assert.Contains(s, form.RichTextBox1.Lines))
