@@ -222,8 +222,8 @@ Public Class Form1
             Dim directoryPath As String = o(6)
             Dim monthNum As String = o(7)
             Dim addrDatabaseConnString As String = o(8)
-            Dim sheetCount As Integer = 2
-            Dim sendMsgList As New List(Of ClassSendMsg)
+            Dim keepEvery As Integer
+            Dim sendMsgList As List(Of ClassSendMsg)
             Using myConnSingle As New SqlConnection(dbConnAddr)
                 myConnSingle.Open()
                 sendMsgList = planetManager.GetPlanetDataByVehicleSn(vi.Vsn, myConnSingle, startTime, endTime, errorMessage, False, True, False)
@@ -234,8 +234,6 @@ Public Class Form1
                 If sendMsgList.Count > 5000 Then
                     Dim i As Integer = 0
 
-                    Dim firstSendMsgDistance As Decimal = sendMsgList(0).Distance
-                    Dim firstSendMsgLastDistance As Decimal = 0
                     sendMsgList(0).Distance = 0
                     sendMsgList(i).Vno = vi.VehicleNO
                     sendMsgList(i).MyRemoteHostIP = vi.groupName
@@ -260,12 +258,12 @@ Public Class Form1
 
                     Dim targetSendMsgList As New List(Of ClassSendMsg)
                     ' Thins long months to roughly 5000 rows by keeping one record in every
-                    ' sheetCount. For example, 12000 records give 12000 \ 5000 = 2, so about 6000
+                    ' keepEvery. For example, 12000 records give 12000 \ 5000 = 2, so about 6000
                     ' rows remain, while 5001 records give 1 and all are kept.
-                    sheetCount = sendMsgList.Count \ 5000
-                    If sheetCount = 0 Then sheetCount = 1
+                    keepEvery = sendMsgList.Count \ 5000
+                    If keepEvery = 0 Then keepEvery = 1
                     For Each sendMsg In sendMsgList
-                        If i Mod sheetCount = 0 Then
+                        If i Mod keepEvery = 0 Then
                             targetSendMsgList.Add(sendMsg)
                         End If
                         i += 1
@@ -274,14 +272,11 @@ Public Class Form1
                     targetSendMsgList = Nothing
                 ElseIf sendMsgList.Count > 0 Then
                     Dim i As Integer = 0
-                    Dim firstSendMsgDistance As Decimal = sendMsgList(0).Distance
-                    Dim firstSendMsgLastDistance As Decimal = 0
                     sendMsgList(0).Distance = 0
                     sendMsgList(i).Vno = vi.VehicleNO
                     sendMsgList(i).MyRemoteHostIP = vi.groupName
                     sendMsgList(i).Oil = sendMsgList(i).Oil * vi.fullCostOil
                     Dim totalDistance As Decimal = 0
-                    i = 0
                     For i = 1 To sendMsgList.Count - 1
                         sendMsgList(i).Vno = vi.VehicleNO
                         sendMsgList(i).MyRemoteHostIP = vi.groupName
@@ -308,7 +303,6 @@ Public Class Form1
 
             Try
                 With My.Computer.FileSystem
-                    Dim randomNo As String
                     Dim fileYearDirectory As String = directoryPath + "\" + vi.groupName
 
                     If Not .DirectoryExists(fileYearDirectory) Then
@@ -317,7 +311,7 @@ Public Class Form1
 
                     Dim sendTime As String
                     sendTime = Now().ToString("yyyyMMddHHmmss")
-                    Dim filePath, fileName As String
+                    Dim filePath As String
 
                     ' Files are grouped in a subfolder per vehicle group and named
                     ' VehicleNO-yyyyMM.xlsx.
@@ -327,7 +321,7 @@ Public Class Form1
                     ' first, so the new export replaces it.
                     If .FileExists(filePath) Then .DeleteFile(filePath)
 
-                    randomNo = ExportSendmsgListToExcel(sendMsgList, String.Format("从{0}到{1}历史数据", startTime.ToString("yyyyMMddHHmm"), endTime.ToString("yyyyMMddHHmm")), "历史数据", directoryPath, sendTime, filePath)
+                    ExportSendmsgListToExcel(sendMsgList, String.Format("从{0}到{1}历史数据", startTime.ToString("yyyyMMddHHmm"), endTime.ToString("yyyyMMddHHmm")), "历史数据", directoryPath, sendTime, filePath)
 
                 End With
             Catch ex As Exception
