@@ -49,9 +49,10 @@ Public Class ClassAddrManager
                 If Not addrHash.TryGetValue(New KeyValuePair(Of Integer, Integer)(x, y), cell) Then Continue For
                 For Each addr In cell
                     Dim dx = Math.Abs(addr.Lng - lng), dy = Math.Abs(addr.Lat - lat)
-                    If dx <= reach AndAlso dy <= reach AndAlso dx * dx + dy * dy < nearestSquare Then
+                    Dim square = dx * dx + dy * dy
+                    If dx <= reach AndAlso dy <= reach AndAlso square < nearestSquare Then
                         nearest = addr
-                        nearestSquare = dx * dx + dy * dy
+                        nearestSquare = square
                     End If
                 Next
             Next
